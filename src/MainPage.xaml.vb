@@ -40,6 +40,32 @@ Partial Public NotInheritable Class MainPage
         DataShow()
     End Sub
 
+    Private Sub CompositionTarget_Rendering(sender As Object, e As Object)
+        '(1) 接続が無い場合だけ、Leap Motionサービスに接続する
+        If messageWebSocket Is Nothing Then
+            Connect()
+        End If
+    End Sub
+
+    Private Async Sub Connect()
+        '(2) 接続中の描画でもう一つ接続しないよう、待つ前にmessageWebSocketに入れる
+        Client = New MessageWebSocket()
+        messageWebSocket = Client
+        Client.Control.MessageType = SocketMessageType.Utf8
+        AddHandler Client.MessageReceived, AddressOf Client_MessageReceived
+        AddHandler Client.Closed, AddressOf Client_Closed
+        Try
+            Await Client.ConnectAsync(New Uri("ws://127.0.0.1:6437/v6.json"))
+            'フォーカスを要求するメッセージを送信
+            myDataWriter = New DataWriter(Client.OutputStream)
+            myDataWriter.WriteString("{""focused"": true}")
+            Await myDataWriter.StoreAsync()
+        Catch ex As Exception
+            'サービスが無い場合は、次の描画で再接続する
+            messageWebSocket = Nothing
+        End Try
+    End Sub
+
     Private Sub DataShow()
 
         Rnd = New Random()
