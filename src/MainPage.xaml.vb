@@ -92,6 +92,8 @@ Partial Public NotInheritable Class MainPage
             If status = WebErrorStatus.Unknown Then
                 Return
             End If
+            '接続が切れた場合は、閉じた時と同じく次の描画で再接続する
+            Client_Closed(sender, Nothing)
         End Try
     End Sub
 
